@@ -185,7 +185,8 @@ Public Class Form1
 
                 ' The ACE text driver reads schema.ini from the CSV's folder. This file forces all
                 ' 24 columns to Text, so IMEX type guessing cannot mangle tax numbers or amounts.
-                ' It also names the columns F0 to F23, which the sort below relies on.
+                ' It also names the columns F0 to F23 (schema.ini counts them from Col1), which the
+                ' sort below relies on.
                 ' FileMode.Create overwrites any schema.ini already in that folder.
                 Using fileStream As New FileStream(OpenFileDialog1.FileName.Replace(OpenFileDialog1.SafeFileName, "") & "schema.ini", FileMode.Create, FileAccess.Write)
                     Using wms As New StreamWriter(fileStream)
@@ -194,7 +195,7 @@ Public Class Form1
                         wms.WriteLine("DecimalSymbol=.")
                         wms.WriteLine("DateTimeFormat=yyyy-MMM-dd")
                         For c = 0 To 23
-                            wms.WriteLine("Col" & c & "=F" & c & " Text Width 200")
+                            wms.WriteLine("Col" & (c + 1) & "=F" & c & " Text Width 200")
                         Next
                         wms.Close()
                         wms.Dispose()
@@ -210,15 +211,16 @@ Public Class Form1
 
                 ' The demo version reads only the first five rows.
                 pomSQL = "SELECT " & IIf(Module_JK_Licencja._Czy_Wersja_Demo = True, " TOP  5 ", "") & " * FROM [" & OpenFileDialog1.SafeFileName & "]"
-                Dim pomOleDbConnection1 As New OleDb.OleDbConnection(PomOleDbConnection)
-                pomOleDbConnection1.Open()
-                Dim pomOleDbCommand1 As New OleDb.OleDbCommand(pomSQL, pomOleDbConnection1)
-                Dim pomOleDbDataAdapter As New OleDb.OleDbDataAdapter(pomOleDbCommand1)
-                pomOleDbDataAdapter.Fill(_DataTable)
-                pomOleDbDataAdapter.Dispose()
-                pomOleDbCommand1.Dispose()
-                pomOleDbConnection1.Close()
-                pomOleDbConnection1.Dispose()
+                Using pomOleDbConnection1 As New OleDb.OleDbConnection(PomOleDbConnection)
+                    pomOleDbConnection1.Open()
+                    Dim pomOleDbCommand1 As New OleDb.OleDbCommand(pomSQL, pomOleDbConnection1)
+                    Dim pomOleDbDataAdapter As New OleDb.OleDbDataAdapter(pomOleDbCommand1)
+                    pomOleDbDataAdapter.Fill(_DataTable)
+                    pomOleDbDataAdapter.Dispose()
+                    pomOleDbCommand1.Dispose()
+                    pomOleDbConnection1.Close()
+                    pomOleDbConnection1.Dispose()
+                End Using
                 ' Failing to delete the temporary schema.ini does not stop the import.
                 Try : File.Delete(OpenFileDialog1.FileName.Replace(OpenFileDialog1.SafeFileName, "") & "schema.ini") : Catch ex As Exception : oo() : End Try
                 ' Sorting by F2, the document number, puts all rows of one invoice next to each
@@ -290,7 +292,7 @@ Public Class Form1
                             JK_OPT_Zapis_Vat.Podmiot = Payer_CDN_Podmoty
 
 
-                            JK_OPT_Zapis_Vat.Dokument = pom_tab_TraNag_row(2) & "".Trim
+                            JK_OPT_Zapis_Vat.Dokument = (pom_tab_TraNag_row(2) & "").Trim
                             pomPomNrdokumentu = JK_OPT_Zapis_Vat.Dokument.Trim
                             ' Sales entries use type 2 and purchases use type 1. The register name
                             ' is the combo text in upper case, so a register with that name must

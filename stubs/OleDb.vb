@@ -3,6 +3,7 @@
 Namespace Global.OleDb
 
     Public Class OleDbConnection
+        Implements IDisposable
         Friend ReadOnly Folder As String
         Friend ReadOnly Ustawienia As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
 
@@ -24,7 +25,7 @@ Namespace Global.OleDb
         Public Sub Close()
         End Sub
 
-        Public Sub Dispose()
+        Public Sub Dispose() Implements IDisposable.Dispose
         End Sub
     End Class
 
@@ -51,16 +52,21 @@ Namespace Global.OleDb
         Public Sub Dispose()
         End Sub
 
-        ' SELECT [TOP n] * FROM [file]: the columns are the ColN=Name lines of the file's section
-        ' in schema.ini, all text; HDR=Yes skips the header row; an empty field is DBNull.
+        ' SELECT [TOP n] * FROM [file]: ColN=Name in the file's section of schema.ini names the
+        ' Nth field, counted from 1 (Col0 names none); a field with no name is FN. All are text;
+        ' HDR=Yes skips the header row; an empty field is DBNull.
         Public Function Fill(tabela As DataTable) As Integer
             Dim pomSql = Regex.Match(Polecenie.Sql, "^SELECT\s+(?:TOP\s+(\d+)\s+)?\*\s+FROM\s+\[(.+)\]$", RegexOptions.IgnoreCase)
             If Not pomSql.Success Then Throw New ArgumentException("Nieobsługiwane polecenie: " & Polecenie.Sql)
             Dim pomSekcja = False
+            Dim pomNazwy As New Dictionary(Of Integer, String)
             For Each pomLinia In File.ReadAllLines(Path.Combine(Polecenie.Polaczenie.Folder, "schema.ini"))
                 If pomLinia.StartsWith("[") Then pomSekcja = pomLinia.Trim.Equals("[" & pomSql.Groups(2).Value & "]", StringComparison.OrdinalIgnoreCase)
-                Dim pomKolumna = Regex.Match(pomLinia, "^Col\d+=(\S+)", RegexOptions.IgnoreCase)
-                If pomSekcja AndAlso pomKolumna.Success Then tabela.Columns.Add(pomKolumna.Groups(1).Value, GetType(String))
+                Dim pomKolumna = Regex.Match(pomLinia, "^Col(\d+)=(\S+)", RegexOptions.IgnoreCase)
+                If pomSekcja AndAlso pomKolumna.Success Then pomNazwy(CInt(pomKolumna.Groups(1).Value)) = pomKolumna.Groups(2).Value
+            Next
+            For pomNr = 1 To If(pomNazwy.Count = 0, 0, pomNazwy.Keys.Max)
+                tabela.Columns.Add(If(pomNazwy.ContainsKey(pomNr), pomNazwy(pomNr), "F" & pomNr), GetType(String))
             Next
             Fill = 0
             Dim pomTop = If(pomSql.Groups(1).Success, CInt(pomSql.Groups(1).Value), Integer.MaxValue)

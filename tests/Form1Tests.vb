@@ -96,8 +96,8 @@ Public Class Form1Tests
     <Fact>
     Public Sub Wczytanie_CSV_daje_piec_pierwszych_wierszy_wg_numeru()
         Start()
-        Wczytaj(Naglowek & vbLf & String.Join(vbLf, From pomNumer In {"FV/3", "FV/1", "FV/2", "FV/1", "FV/4", "FV/0"} Select Wiersz(pomNumer, "", "", "23%", "1.00")))
-        Assert.Equal({"FV/1", "FV/1", "FV/2", "FV/3", "FV/4"}, Okno._DataTable.Rows.Cast(Of DataRow).Select(Function(w) w("F2")))
+        Wczytaj(Naglowek & vbLf & String.Join(vbLf, From pomNumer In {"FV/3", "FV/1", "FV/11", "FV/1", "FV/4", "FV/0"} Select Wiersz(pomNumer, "", "", "23%", "1.00")))
+        Assert.Equal({"FV/1", "FV/1", "FV/11", "FV/3", "FV/4"}, Okno._DataTable.Rows.Cast(Of DataRow).Select(Function(w) w(2)))
         Assert.Equal("Firma , sp. z o.o.", Okno._DataTable.Rows(0)(3))
         Assert.True(IsDBNull(Okno._DataTable.Rows(0)(5)))
         Assert.True(Okno.Button_Zapisz.Enabled)
