@@ -51,9 +51,7 @@ Public Class Form1
     End Sub
 
     Public Function Dodaj_KNT(pom_tab_TraNag_row As System.Data.DataRow) As CDNHeal.Kontrahent
-        Dim rKontrahent_KNT As CDNHeal.Kontrahent = New CDNHeal.KontrahentClass
-
-        rKontrahent_KNT = Nothing
+        Dim rKontrahent_KNT As CDNHeal.Kontrahent = Nothing
         ' The key text must match the parameter registered in the constructor exactly. Any value
         ' other than "TAK", compared case-insensitively, means contractors are looked up or
         ' created.
@@ -63,10 +61,9 @@ Public Class Form1
             rKontrahent_KNT = Uzyj_KNT_Nieokreslony(rKontrahent_KNT, pom_tab_TraNag_row)
         Else
             ' Spaces and hyphens are removed, so "123-456-78-90" becomes "1234567890".
-            Dim pomNip As String = (pom_tab_TraNag_row(10) & "").ToString.Replace(" ", "").Replace("-", "").Trim
+            Dim pomNip As String = (pom_tab_TraNag_row(10) & "").Replace(" ", "").Replace("-", "").Trim
             sesja_KNT = JK_OPT_Login.CreateSession
             Try
-                sesja_KNT = JK_OPT_Login.CreateSession
                 Podmioty = sesja_KNT.CreateObject("CDN.Kontrahenci")
 
 
@@ -82,29 +79,29 @@ Public Class Form1
                     rKontrahent_KNT.NipE = pomNip
                     rKontrahent_KNT.Finalny = 0
                 Else
-                    rKontrahent_KNT.Akronim = (pom_tab_TraNag_row(10) & "").ToString.Replace(" ", "").Replace("-", "").Trim
+                    rKontrahent_KNT.Akronim = (pom_tab_TraNag_row(10) & "").Replace(" ", "").Replace("-", "").Trim
                     rKontrahent_KNT.Finalny = 1
                 End If
 
                 ' The name is split into three 50-character parts. Anything past 150 characters is
                 ' dropped, and Mid returns an empty string for a part that starts past the end.
-                rKontrahent_KNT.Nazwa1 = Mid((pom_tab_TraNag_row(3) & "").ToString, 1, 50)
-                rKontrahent_KNT.Nazwa2 = Mid((pom_tab_TraNag_row(3) & "").ToString, 51, 50)
-                rKontrahent_KNT.Nazwa3 = Mid((pom_tab_TraNag_row(3) & "").ToString, 101, 50)
-                rKontrahent_KNT.Adres.Ulica = (pom_tab_TraNag_row(4) & "").ToString
-                rKontrahent_KNT.Adres.KodPocztowyZKreska = (pom_tab_TraNag_row(7) & "").ToString
-                rKontrahent_KNT.Adres.Miasto = (pom_tab_TraNag_row(6) & "").ToString
+                rKontrahent_KNT.Nazwa1 = Mid(pom_tab_TraNag_row(3) & "", 1, 50)
+                rKontrahent_KNT.Nazwa2 = Mid(pom_tab_TraNag_row(3) & "", 51, 50)
+                rKontrahent_KNT.Nazwa3 = Mid(pom_tab_TraNag_row(3) & "", 101, 50)
+                rKontrahent_KNT.Adres.Ulica = pom_tab_TraNag_row(4) & ""
+                rKontrahent_KNT.Adres.KodPocztowyZKreska = pom_tab_TraNag_row(7) & ""
+                rKontrahent_KNT.Adres.Miasto = pom_tab_TraNag_row(6) & ""
 
                 sesja_KNT.Save()
 
 
-                Form_Status_Dodaj_Opis("#PDodano kontrahenta: " & (pom_tab_TraNag_row(3) & "").ToString, False, "", False, False)
+                Form_Status_Dodaj_Opis("#PDodano kontrahenta: " & (pom_tab_TraNag_row(3) & ""), False, "", False, False)
                 ' The record is re-read by its acronym after saving. Quotes are doubled so a name
                 ' with an apostrophe still forms a valid filter.
                 rKontrahent_KNT = sesja_KNT.CreateObject("CDN.Kontrahenci").Item("Knt_Kod='" & rKontrahent_KNT.Akronim.Replace("'", "''") & "'")
 
             Catch ex As Exception
-                Form_Status_Dodaj_Opis("#PBłąd dodawania kontrahenta: " & (pom_tab_TraNag_row(3) & "").ToString & "|Użyję kontrahenta: !NIEOKREŚLONY!", False, "", False, False)
+                Form_Status_Dodaj_Opis("#PBłąd dodawania kontrahenta: " & (pom_tab_TraNag_row(3) & "") & "|Użyję kontrahenta: !NIEOKREŚLONY!", False, "", False, False)
                 rKontrahent_KNT = Uzyj_KNT_Nieokreslony(rKontrahent_KNT, pom_tab_TraNag_row)
             End Try
         End If
@@ -117,12 +114,12 @@ Public Class Form1
         ' not, the exception reaches the caller's row handler.
         rKontrahent_KNT = sesja_KNT.CreateObject("CDN.Kontrahenci").Item("Knt_Kod='!NIEOKREŚLONY!'")
         rKontrahent_KNT.NipE = pom_tab_TraNag_row(10).ToString.Replace(" ", "").Replace("-", "").Trim
-        rKontrahent_KNT.Nazwa1 = Mid((pom_tab_TraNag_row(3) & "").ToString, 1, 50)
-        rKontrahent_KNT.Nazwa2 = Mid((pom_tab_TraNag_row(3) & "").ToString, 51, 50)
-        rKontrahent_KNT.Nazwa3 = Mid((pom_tab_TraNag_row(3) & "").ToString, 101, 50)
-        rKontrahent_KNT.Adres.Ulica = (pom_tab_TraNag_row(4) & "").ToString
-        rKontrahent_KNT.Adres.KodPocztowyZKreska = (pom_tab_TraNag_row(7) & "").ToString
-        rKontrahent_KNT.Adres.Miasto = (pom_tab_TraNag_row(6) & "").ToString
+        rKontrahent_KNT.Nazwa1 = Mid(pom_tab_TraNag_row(3) & "", 1, 50)
+        rKontrahent_KNT.Nazwa2 = Mid(pom_tab_TraNag_row(3) & "", 51, 50)
+        rKontrahent_KNT.Nazwa3 = Mid(pom_tab_TraNag_row(3) & "", 101, 50)
+        rKontrahent_KNT.Adres.Ulica = pom_tab_TraNag_row(4) & ""
+        rKontrahent_KNT.Adres.KodPocztowyZKreska = pom_tab_TraNag_row(7) & ""
+        rKontrahent_KNT.Adres.Miasto = pom_tab_TraNag_row(6) & ""
 
         Uzyj_KNT_Nieokreslony = rKontrahent_KNT
 
@@ -156,7 +153,7 @@ Public Class Form1
                 ";Initial Catalog=" & pomSTR(1) & ";" &
                 IIf(Module_JK_Tabele._Serwer_Integrated_Security = True, "Integrated Security=True",
                     "user id=" & Module_JK_Tabele._Serwer_User &
-                    ";password=" & Module_JK_Tabele._Serwer_Haslo).ToString
+                    ";password=" & Module_JK_Tabele._Serwer_Haslo)
             ' Errors while closing the old connection are ignored so the switch always proceeds.
             Try : Module_JK_Tabele.Connection_Baza.Close() : Catch ex As Exception : End Try
             Module_JK_Tabele.Connection_Baza = New SqlClient.SqlConnection(pomStrConn)
@@ -281,7 +278,7 @@ Public Class Form1
                             ' 10.
                             Try
                                 If RadioButton1.Checked = True Then
-                                    Payer_CDN_Podmoty = JK_OPT_Sesja.CreateObject("CDN.Kontrahenci").Item("Knt_Kod='" & (pom_tab_TraNag_row(2) & "").ToString.Replace("'", "''") & "'")
+                                    Payer_CDN_Podmoty = JK_OPT_Sesja.CreateObject("CDN.Kontrahenci").Item("Knt_Kod='" & (pom_tab_TraNag_row(2) & "").Replace("'", "''") & "'")
                                 Else
                                     Payer_CDN_Podmoty = JK_OPT_Sesja.CreateObject("CDN.Kontrahenci").Item("Knt_Nip='" & pom_tab_TraNag_row(10).ToString.Replace(" ", "").Replace("-", "").Trim.Replace("'", "''") & "'")
                                 End If

@@ -127,10 +127,6 @@ Namespace CDNHeal
         Public ReadOnly Property NumerNIP As New NumerNIP
     End Class
 
-    Public Class KontrahentClass
-        Inherits Kontrahent
-    End Class
-
     Public Class Adres
         Public Ulica As String = "", KodPocztowyZKreska As String = "", Miasto As String = ""
     End Class
