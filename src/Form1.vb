@@ -126,13 +126,13 @@ Public Class Form1
     End Function
 
     Private Sub Button_Wczytaj_Click(sender As Object, e As EventArgs) Handles Button_Wczytaj.Click
-        Wczytaj_XLS()
+        Wczytaj_CSV()
     End Sub
 
     Private Sub Button_Zapisz_Click(sender As Object, e As EventArgs) Handles Button_Zapisz.Click
-        Zapisz_XLS()
+        Importuj_CSV()
     End Sub
-    Private Sub Zapisz_XLS()
+    Private Sub Importuj_CSV()
         If JK_CDN_LogowanieAutomatyczne("KB;KP", Nothing) = True Then
             Dodaj_Vat()
             ' Disabling the button stops the same file from being imported twice without reloading
@@ -165,7 +165,7 @@ Public Class Form1
             Module_JK_Tabele.Tabeal_STAT()
         End If
     End Sub
-    Private Sub Wczytaj_XLS()
+    Private Sub Wczytaj_CSV()
         _DataTable = New DataTable
 
         Button_Zapisz.Enabled = False
@@ -176,7 +176,7 @@ Public Class Form1
         Me.Refresh()
         ' The dialog is pre-filled with "*.csv", so an unchanged name means the user cancelled.
         If OpenFileDialog1.FileName <> "*.csv" Then
-            Dim PomOleDbConnection, pomSQL As String
+            Dim pomStrConn, pomSQL As String
             JK_Progres_Pokaz_Center_Form(Me, JK_Progres)
             Try
 
@@ -204,11 +204,11 @@ Public Class Form1
 
                 ' For the text driver, Data Source is the folder, not the file. CharacterSet=65001
                 ' reads the file as UTF-8.
-                PomOleDbConnection = "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" & OpenFileDialog1.FileName.Replace(OpenFileDialog1.SafeFileName, "") & ";Extended Properties=""Text;HDR=Yes;IMEX=1;CharacterSet=65001"""
+                pomStrConn = "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" & OpenFileDialog1.FileName.Replace(OpenFileDialog1.SafeFileName, "") & ";Extended Properties=""Text;HDR=Yes;IMEX=1;CharacterSet=65001"""
 
                 ' The demo version reads only the first five rows.
                 pomSQL = "SELECT " & IIf(Module_JK_Licencja._Czy_Wersja_Demo = True, " TOP  5 ", "") & " * FROM [" & OpenFileDialog1.SafeFileName & "]"
-                Using pomOleDbConnection1 As New OleDb.OleDbConnection(PomOleDbConnection)
+                Using pomOleDbConnection1 As New OleDb.OleDbConnection(pomStrConn)
                     pomOleDbConnection1.Open()
                     Dim pomOleDbCommand1 As New OleDb.OleDbCommand(pomSQL, pomOleDbConnection1)
                     Dim pomOleDbDataAdapter As New OleDb.OleDbDataAdapter(pomOleDbCommand1)
@@ -244,7 +244,7 @@ Public Class Form1
         If _DataTable.Rows.Count > 0 Then
             dodajopis("Liczba dokumentów do przeniesienia: " & _DataTable.Rows.Count & IIf(demo = True, " - wersja DEMO przenosi max 5 dokumentów.", ""))
             Dim pomLp As Integer = -1
-            Dim pomPomNrdokumentu As String = ""
+            Dim pomNrDokumentu As String = ""
             For Each pom_tab_TraNag_row As DataRow In _DataTable.Rows
                 pomLp += 1
 
@@ -259,8 +259,8 @@ Public Class Form1
                         ' A change of document number closes the previous entry. It is checked for
                         ' duplicates and saved only if none are found. A rejected entry is
                         ' discarded when the session is replaced below.
-                        If pomPomNrdokumentu.Trim <> (pom_tab_TraNag_row(2) & "").trim Then
-                            If pomPomNrdokumentu.Trim <> "" Then
+                        If pomNrDokumentu.Trim <> (pom_tab_TraNag_row(2) & "").Trim Then
+                            If pomNrDokumentu.Trim <> "" Then
                                 Dim pomBlad As String = JK_OPT_Zapis_Vat.SprawdzDuplikatVATEx(0)
                                 If pomBlad = "" Then
                                     JK_OPT_Sesja.Save()
@@ -290,7 +290,7 @@ Public Class Form1
 
 
                             JK_OPT_Zapis_Vat.Dokument = (pom_tab_TraNag_row(2) & "").Trim
-                            pomPomNrdokumentu = JK_OPT_Zapis_Vat.Dokument.Trim
+                            pomNrDokumentu = JK_OPT_Zapis_Vat.Dokument.Trim
                             ' Sales entries use type 2 and purchases use type 1. The register name
                             ' is the combo text in upper case, so a register with that name must
                             ' exist.
@@ -360,7 +360,7 @@ Public Class Form1
             Next
             ' The last entry has no following row to trigger its save, so it is checked and saved
             ' here.
-            If pomPomNrdokumentu.Trim <> "" Then
+            If pomNrDokumentu.Trim <> "" Then
                 Dim pomBlad As String = JK_OPT_Zapis_Vat.SprawdzDuplikatVATEx(0)
                 If pomBlad = "" Then
                     JK_OPT_Sesja.Save()
